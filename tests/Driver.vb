@@ -66,8 +66,8 @@ Public NotInheritable Class Driver
     End Sub
 
     ''' <summary>A JTDX decode (type 2): text heard at freq Hz in the audio passband.</summary>
-    Public Shared Function Decode(text As String, freq As Integer, Optional id As String = "JTDX") As Byte()
-        Return Datagram(2, id, CByte(1), 3600000, -5, 0.1R, freq, "~", text, CByte(0), CByte(0))
+    Public Shared Function Decode(text As String, freq As Integer) As Byte()
+        Return Datagram(2, "JTDX", CByte(1), 3600000, -5, 0.1R, freq, "~", text, CByte(0), CByte(0))
     End Function
 
     ''' <summary>
