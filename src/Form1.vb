@@ -294,7 +294,7 @@ Public Class Form1
         ' 移動局処理
         If IdouData.Length > lastIdouPos Then
             Dim newIdou = IdouData.Substring(lastIdouPos)
-            lastIdouPos = IdouData.Length
+            lastIdouPos += newIdou.Length
             Dim newLines = ProcessIdouData(newIdou)
             If newLines.Count > 0 Then
                 For Each ln In newLines : RichTextBox1.AppendText(timeStr & ln & vbCrLf) : Next
@@ -307,7 +307,7 @@ Public Class Form1
         ' 固定局処理
         If KoteiData.Length > lastKoteiPos Then
             Dim newKotei = KoteiData.Substring(lastKoteiPos)
-            lastKoteiPos = KoteiData.Length
+            lastKoteiPos += newKotei.Length
             Dim newItems = ProcessKoteiData(newKotei)
             For Each kv In newItems
                 Dim freq As String = kv.Freq
