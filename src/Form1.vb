@@ -401,16 +401,15 @@ Public Class Form1
                     Dim parts = rest.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
                     If parts.Length >= 2 Then
                         Dim call1 As String = parts(1)
-                        ' Calls containing "/" or of 4 characters or fewer are dropped, so
-                        ' CallSign always has more than 4 characters when Substring(0, 2) reads
-                        ' the prefix.
+                        For Each suffix In allowedSuffixes
+                            If call1.EndsWith(suffix, StringComparison.OrdinalIgnoreCase) Then
+                                call1 = call1.Substring(0, call1.Length - suffix.Length)
+                            End If
+                        Next
+                        ' The listed suffixes are stripped first. Calls still containing "/" or of
+                        ' 4 characters or fewer are dropped, so CallSign always has more than 4
+                        ' characters when Substring(0, 2) reads the prefix.
                         If Not call1.Contains("/") AndAlso call1.Length > 4 Then
-                            For Each suffix In allowedSuffixes
-                                If call1.EndsWith(suffix, StringComparison.OrdinalIgnoreCase) Then
-                                    call1 = call1.Substring(0, call1.Length - suffix.Length)
-                                End If
-                            Next
-
                             newItems.Add(New KoteiItem With {.Freq = FreqPart, .CallSign = call1})
                         End If
                     End If

@@ -60,8 +60,10 @@ Public Class WindowTests
                      Driver.Decode("CQ JA1ABC PM95", 1400),
                      Driver.Decode("CQ DL1ABC JO62", 1500),
                      Driver.Decode("CQ JR1XX/2 PM95", 1600),
+                     Driver.Decode("CQ JA2ABC/P PM84", 1650),
+                     Driver.Decode("CQ JA1QQQ/MM PM95", 1660),
                      Driver.Decode("CQ JE1ZZZ/QRP PM95", 1700))
-            Assert.Equal({"1200  JA1ABC", "1300  JH2XYZ", "1700  JE1ZZZ"}, app.FixedLines())
+            Assert.Equal({"1200  JA1ABC", "1300  JH2XYZ", "1600  JR1XX", "1650  JA2ABC", "1700  JE1ZZZ"}, app.FixedLines())
         End Using
     End Sub
 
