@@ -506,6 +506,7 @@ Public Class Form1
                                                If RichTextBox1.SelectedText <> "" Then Clipboard.SetText(RichTextBox1.SelectedText)
                                            End Sub
             menuStrip.Items.Add(CopyMenuItem)
+            RichTextBox1.ContextMenuStrip?.Dispose()
             RichTextBox1.ContextMenuStrip = menuStrip
         End If
 
@@ -611,6 +612,7 @@ Public Class Form1
                                                If RichTextBox2.SelectedText <> "" Then Clipboard.SetText(RichTextBox2.SelectedText)
                                            End Sub
             menuStrip.Items.Add(CopyMenuItem)
+            RichTextBox2.ContextMenuStrip?.Dispose()
             RichTextBox2.ContextMenuStrip = menuStrip
         End If
     End Sub
