@@ -599,7 +599,8 @@ Public Class Form1
                     Runtime.InteropServices.Marshal.FreeHGlobal(pText)
                 End Try
 
-            Catch
+            Catch ex As Exception
+                MessageBox.Show("番号の送信中にエラーが発生しました: " & ex.Message)
             End Try
         End If
     End Sub
