@@ -13,7 +13,7 @@ Public Class Form1
     End Function
 
     Public Declare Function FindWindow Lib "user32" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As IntPtr) As IntPtr
-    Public Declare Function SendMessageB Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As UInteger, ByVal wParam As IntPtr, ByRef lParam As COPYDATASTRUCT) As IntPtr
+    Public Declare Function SendMessageA Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As UInteger, ByVal wParam As IntPtr, ByRef lParam As COPYDATASTRUCT) As IntPtr
 
     Private udpReceiver As UdpClient = Nothing
 
@@ -819,7 +819,7 @@ Public Class Form1
         cds.lpData = pData
 
         ' SendMessage
-        SendMessageB(hWnd, WM_COPYDATA, Me.Handle, cds)
+        SendMessageA(hWnd, WM_COPYDATA, Me.Handle, cds)
         Marshal.FreeHGlobal(pData)
     End Sub
 
