@@ -268,11 +268,11 @@ Public Class Form1
         ' 受信結果に応じてバッファに蓄積（UIには出さない）
         Dim line As String = freq & "  " & utf8 & vbCrLf
 
-        ' ClassifyStation returns a plain Boolean, so It is never Nothing. Every line that reaches
-        ' this point goes to one of the two buffers.
-        Dim It As Boolean? = ClassifyStation(utf8)
-        If It IsNot Nothing Then
-            If It Then
+        ' ClassifyStation returns a plain Boolean, so isMobile is never Nothing. Every line that
+        ' reaches this point goes to one of the two buffers.
+        Dim isMobile As Boolean? = ClassifyStation(utf8)
+        If isMobile IsNot Nothing Then
+            If isMobile Then
                 ' These strings are appended on the receive thread and read on the UI thread by
                 ' UiTimer_Tick. They only ever grow, and the timer remembers how much of each it
                 ' has already consumed.
@@ -309,9 +309,9 @@ Public Class Form1
             Dim newKotei = KoteiData.Substring(lastKoteiPos)
             lastKoteiPos += newKotei.Length
             Dim newItems = ProcessKoteiData(newKotei)
-            For Each kv In newItems
-                Dim freq As String = kv.Freq
-                Dim call1 As String = kv.CallSign
+            For Each item In newItems
+                Dim freq As String = item.Freq
+                Dim call1 As String = item.CallSign
                 Dim prefix As String = call1.Substring(0, 2)
                 Dim japanPrefixes = {
         "JA", "JB", "JC", "JD", "JE", "JF", "JG", "JH", "JI", "JJ", "JK", "JL", "JM", "JN", "JO", "JP", "JQ", "JR", "JS",
