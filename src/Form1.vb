@@ -495,7 +495,6 @@ Public Class Form1
 
         ' --- 既存処理（右クリックコピー／左クリックで6桁抽出→ハムログ送信） ---
 
-        Dim htWIN As IntPtr = IntPtr.Zero
         Dim HLhandle As Long
 
         ' 右クリックの時、コピーメニューを表示させます
@@ -570,7 +569,7 @@ Public Class Form1
                     Exit Sub
                 End If
 
-                Dim pText As IntPtr = Runtime.InteropServices.Marshal.StringToHGlobalAnsi(CStr(Nothing))
+                Dim pText As IntPtr = Runtime.InteropServices.Marshal.StringToHGlobalAnsi(Nothing)
                 Dim lngMsg As Integer = 16
 
                 Dim sendData As COPYDATASTRUCT
@@ -585,8 +584,7 @@ Public Class Form1
                 pText = Runtime.InteropServices.Marshal.StringToHGlobalAnsi(extractedValue)
                 Try
                     Dim cnt As Integer = extractedValue.Length
-                    Dim sendCommand As Short = 8
-                    lngMsg = sendCommand
+                    lngMsg = 8
                     sendData.dwData = lngMsg
                     ' cbData is length plus the terminator. These values are ASCII digits and
                     ' letters, so one byte per character. Example: "0123" gives cbData 5.
@@ -620,16 +618,15 @@ Public Class Form1
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
 
-        Dim htWIN As IntPtr = IntPtr.Zero
         Dim HLhandle As Long
         ' 初期コマンド ： ハムログのコールサインを取得
-        HLhandle = FindWindow("TThwin", htWIN)
+        HLhandle = FindWindow("TThwin", IntPtr.Zero)
         If HLhandle = IntPtr.Zero Then
             MessageBox.Show("ハムログを開いてください。")
             Exit Sub
         End If
 
-        Dim strData As String = CStr(Nothing)
+        Dim strData As String = Nothing
         ' ハムログへ送るためのポインタ型
         Dim lngPtr As IntPtr
         Dim lngMsg As Integer
