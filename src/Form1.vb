@@ -83,10 +83,6 @@ Public Class Form1
 
     End Sub
 
-    Private Shared Function StringToHGlobalAnsi(s As String) As IntPtr
-        Return IntPtr.Zero
-    End Function
-
     ' ウィンドウの設定をレジストリから読み込む
     Private Sub LoadWindowSettings()
         Try
