@@ -25,14 +25,14 @@ Public Class Form1
     Private Const SB_LINEDOWN As Integer = 1
     Private Const WM_COPYDATA As UInteger = 74
 
-    ' === 追加: 受信データ一時保存 ===
+    ' === 受信データ一時保存 ===
     Dim IdouData As String = ""
     Dim KoteiData As String = ""
     Dim lastIdouPos As Integer = 0
     Dim lastKoteiPos As Integer = 0
     Dim uiTimer As New Windows.Forms.Timer()
 
-    ' 増殖済みのKey管理用
+    ' 表示済みのKey管理用
     Dim shownIdou As New HashSet(Of String)
     ''' <summary>
     ''' Calls currently listed in RichTextBox2. Cleared together with the box by Button2.
@@ -224,7 +224,7 @@ Public Class Form1
             Exit Sub
         End Try
 
-        ' --- 既存受信・下処理 ---
+        ' --- 受信・下処理 ---
         Dim utf8 As String = Encoding.UTF8.GetString(bytes)
         utf8 = Regex.Replace(utf8, "[\x00-\x1F]", "").Trim()
 
@@ -364,7 +364,7 @@ Public Class Form1
                 shownIdou.Add(senderCall)
 
                 If Not String.IsNullOrWhiteSpace(senderCall) Then
-                    ' waste1行目　Trimより最初の文字列（周波数)を消さない
+                    ' Trimより最初の文字列（周波数)を消さない
                     newLines.Add(ln.Trim())
                 End If
             End If
@@ -434,7 +434,7 @@ Public Class Form1
 
     Private Sub SaveStringSettings()
 
-        ' ★ レジストリへの保存は従来通り
+        ' レジストリへ保存
         Try
             Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\SYDARA\QTH_Checker")
                 If key IsNot Nothing Then
@@ -449,7 +449,7 @@ Public Class Form1
             MessageBox.Show("文字列の設定の保存中にエラーが発生しました: " & ex.Message)
         End Try
 
-        ' ★ 追加：checkedCall をテキストファイルに保存（上書き）
+        ' checkedCall をテキストファイルに保存（上書き）
         Try
             Dim appDataPath As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
             Dim saveDir As String = IO.Path.Combine(appDataPath, "SYDARA", "MobileFinder")
@@ -489,7 +489,7 @@ Public Class Form1
 
     Private Sub RichTextBox1_MouseDown(sender As Object, e As MouseEventArgs) Handles RichTextBox1.MouseDown
 
-        ' --- 既存処理（右クリックコピー／左クリックで6桁抽出→ハムログ送信） ---
+        ' --- 右クリックでコピー／左クリックで6桁抽出→ハムログ送信 ---
 
         Dim HLhandle As Long
 
