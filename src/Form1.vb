@@ -141,9 +141,9 @@ Public Class Form1
     ''' A negative length returns an empty string without reading any data bytes.
     ''' </summary>
     Private Function ReadQString(br As BinaryReader) As String
-        Dim lenByte = ReadInt32BE(br)
-        If lenByte < 0 Then Return ""
-        Dim data = br.ReadBytes(lenByte)
+        Dim length = ReadInt32BE(br)
+        If length < 0 Then Return ""
+        Dim data = br.ReadBytes(length)
         Return Encoding.UTF8.GetString(data)
     End Function
 
