@@ -7,12 +7,12 @@ Public Class WindowTests
         Dim bounds As Rectangle
         Using first As New Driver()
             Assert.Equal({"ポート番号をセットして、一度終了・再起動させてください。"}, first.Messages)
-            first.Form.TextBox1.Text = "47123"
+            first.Form.TextBox1.Text = CStr(Driver.Port)
             first.Form.SetBounds(31, 42, 250, 500)
             bounds = first.Form.Bounds
         End Using
         Using key = Registry.CurrentUser.OpenSubKey(Driver.SettingsKey)
-            Assert.Equal("47123", key.GetValue("Port"))
+            Assert.Equal(CStr(Driver.Port), key.GetValue("Port"))
             Assert.Equal({bounds.Left, bounds.Top, bounds.Width, bounds.Height},
                          {"Left", "Top", "Width", "Height"}.Select(Function(name) CInt(key.GetValue(name))))
         End Using
